@@ -38,13 +38,18 @@ Public Class AjustesTests
 
     Shared Function Lineas(ParamArray filas As Object()()) As DataTable
         Dim tabla As New DataTable
-        For Each columna In {"Codproducto", "Cantidad", "costopromedio", "Costo"}
-            tabla.Columns.Add(columna)
+        For Each nombre In {"Codproducto", "Cantidad", "costopromedio", "Costo"}
+            tabla.Columns.Add(nombre)
         Next
         For Each fila In filas
             tabla.Rows.Add(fila)
         Next
         Return tabla
+    End Function
+
+    ''' <summary>The values of one column, as text and sorted.</summary>
+    Shared Function Columna(tabla As DataTable, nombre As String) As String()
+        Return tabla.Rows.Cast(Of DataRow)().Select(Function(f) CStr(f(nombre))).OrderBy(Function(v) v).ToArray()
     End Function
 
     ''' <summary>Adjustment 1 of company 1, branch 1, with a line of 4 units of product 1.</summary>
@@ -101,5 +106,164 @@ Public Class AjustesTests
         Assert.Equal(10D, Stock(1, 1))
         Assert.Equal(4D, CDec(Sql("SELECT CANTIDADAJUSTE FROM AJUSTEDETALLE WHERE CODAJUSTE = 1")))
         Assert.Equal("0001", Sql("SELECT NUMAJUSTE FROM AJUSTE WHERE CODAJUSTE = 1"))
+    End Sub
+
+    <Fact>
+    Sub DsRecorrerCodigo_GivesTheCodesOfTheCompany()
+        Insertar("AJUSTE (CODAJUSTE, CODEMPRESA)", 1, 1)
+        Insertar("AJUSTE (CODAJUSTE, CODEMPRESA)", 2, 1)
+        Insertar("AJUSTE (CODAJUSTE, CODEMPRESA)", 3, 2)
+
+        Dim codigos = ajustes.DsRecorrerCodigo(1)
+
+        Assert.Equal("CODIGO", codigos.TableName)
+        Assert.Equal({"1", "2"}, Columna(codigos, "CODAJUSTE"))
+    End Sub
+
+    <Fact>
+    Sub DsRecorrerDescripcion_GivesTheHeaderWithItsLookupsAndLeavesOutOneWithoutConcept()
+        InsertarAjuste(1)
+        Insertar("AJUSTE (CODAJUSTE, CODEMPRESA, CODMONEDA, CODSUCURSAL, CODCONCEPTO, CODCOMPROBANTE)", 2, 1, 1, 1, 9, 1)
+        Insertar("MONEDA", 1, 1, "U$S", "DOLARES ")
+        Insertar("SUCURSAL", 1, "1", "CENTRAL")
+        Insertar("TIPOCOMPROBANTE", 1, "AJ", "AJUSTE")
+        Insertar("CONCEPTO", 1, "1", "ROTURA")
+
+        Dim cabecera = ajustes.DsRecorrerDescripcion(1, 1).Rows(0)
+        Assert.Equal("01/12/2026", cabecera("FECHAAJUSTE"))
+        Assert.Equal("31/01/2027", cabecera("FECHAVENCIMIENTO"))
+        Assert.Equal("DOLARES", cabecera("DESMONEDA"))
+        Assert.Equal("CENTRAL", cabecera("DESSUCURSAL"))
+        Assert.Equal("AJUSTE", cabecera("DESCOMPROBANTE"))
+        Assert.Equal("ROTURA", cabecera("DESCONCEPTO"))
+
+        Assert.Equal(0, ajustes.DsRecorrerDescripcion(2, 1).Rows.Count)
+    End Sub
+
+    <Fact>
+    Sub drDetalle_ReadsTheLinesWithZeroAndEmptyForMissingCostExpiryAndLot()
+        Insertar("PRODUCTOS (CODPRODUCTO, DESPRODUCTO, CODIGOBARRA, CODIVA)", 1, "TELEFONO", "7790001 ", 2)
+        Insertar("AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOULTIMO)", 5, 1, 3, 20)
+
+        Using detalle = ajustes.drDetalle(5)
+            Assert.True(detalle.Read())
+            Assert.Equal("7790001", detalle("CODIGOBARRA"))
+            Assert.Equal("TELEFONO", detalle("DESPRODUCTO"))
+            Assert.Equal(3D, CDec(detalle("CANTIDADAJUSTE")))
+            Assert.Equal(2D, CDec(detalle("CODIVA")))
+            Assert.Equal(0D, CDec(detalle("COSTOPROMEDIO")))
+            Assert.Equal("", detalle("FECHAVCTO"))
+            Assert.Equal("", detalle("LOTE"))
+            Assert.False(detalle.Read())
+        End Using
+    End Sub
+
+    <Fact>
+    Sub Productos_Datos_GivesTheLookupsAndThePriceOrZero()
+        Insertar("PRODUCTOS (CODPRODUCTO, CODEMPRESA, DESPRODUCTO, CODFAMILIA, CODIVA)", 1, 1, "TELEFONO ", 4, 5)
+        Insertar("FAMILIA", 4, 1, "F4", "CELULARES")
+        Insertar("IVA", 5, 1, "B", "TASA BASICA", 22, 1.22D)
+        Insertar("PRECIO", 1, 1, 1, 1, 1, 150)
+
+        Dim producto = ajustes.Productos_Datos(1, 1, 1, 1, 1).Rows(0)
+        Assert.Equal("TELEFONO", producto("DESPRODUCTO"))
+        Assert.Equal("CELULARES", producto("DESFAMILIA"))
+        Assert.Equal("", producto("DESLINEA"))
+        Assert.Equal(1.22D, CDec(producto("COHEFICIENTEIVA")))
+        Assert.Equal(150D, CDec(producto("PRECIOVENTA")))
+
+        Assert.Equal(0D, CDec(ajustes.Productos_Datos(1, 1, 1, 2, 1).Rows(0)("PRECIOVENTA")))
+    End Sub
+
+    <Fact>
+    Sub Producto_Sucursal_ReadsTheStockOfThatBranchOnly()
+        Insertar("PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD)", 1, 1, 7)
+
+        Using stock = ajustes.Producto_Sucursal(1, 1)
+            Assert.True(stock.Read())
+            Assert.Equal(7D, CDec(stock("CANTIDAD")))
+        End Using
+        Using stock = ajustes.Producto_Sucursal(1, 2)
+            Assert.False(stock.Read())
+        End Using
+    End Sub
+
+    ''' <summary>Items 1 and 2 recorded against adjustment 1, item 3 against adjustment 2.</summary>
+    Shared Sub InsertarSubdetalle()
+        Insertar("AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO)", 1, 1)
+        Insertar("AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO)", 2, 1)
+        For Each item In {1, 2, 3}
+            Insertar("AJUSTESUBDETALLE", If(item = 3, 2, 1), 1, item, item, item)
+        Next
+    End Sub
+
+    <Fact>
+    Sub CargarDsn_GivesTheSerialUnitsOfTheAdjustment()
+        InsertarSubdetalle()
+        For Each item In {1, 2, 3}
+            Insertar("EQUIPOSSTOCK", item, "ESN" & item)
+        Next
+
+        Dim equipos = ajustes.CargarDsn(1)
+
+        Assert.Equal({"ESN1", "ESN2"}, Columna(equipos, "ESN"))
+        Assert.Equal({"1", "1"}, Columna(equipos, "CANTIDAD"))
+    End Sub
+
+    <Fact>
+    Sub CargarSimCard_GivesTheSimCardsOfTheAdjustment()
+        InsertarSubdetalle()
+        For Each item In {1, 2, 3}
+            Insertar("SIMCCARDSTOCK", item, "SIM" & item)
+        Next
+
+        Dim tarjetas = ajustes.CargarSimCard(1)
+
+        Assert.Equal({"SIM1", "SIM2"}, Columna(tarjetas, "NUMSIMCARD"))
+        Assert.Equal({"1", "1"}, Columna(tarjetas, "CANTIDAD"))
+    End Sub
+
+    <Fact>
+    Sub CargarTpy_GivesTheCardsOfTheAdjustment()
+        InsertarSubdetalle()
+        For Each item In {1, 2, 3}
+            Insertar("TPYSTOCK (CODTPY, NUMPTY)", item, "TPY" & item)
+        Next
+
+        Dim tarjetas = ajustes.CargarTpy(1)
+
+        Assert.Equal({"TPY1", "TPY2"}, Columna(tarjetas, "NUMTPY"))
+        Assert.Equal({"1", "1"}, Columna(tarjetas, "CANTIDAD"))
+    End Sub
+
+    <Fact>
+    Sub CargarRangosGenerados_GivesTheRangesWithNumberAndBarcode()
+        InsertarAjuste(1)
+        Insertar("PRODUCTOS (CODPRODUCTO, CODIGOBARRA)", 1, "7790001")
+        Insertar("AJUSTEDETALLERANGOS", 1, 1, "1000", "1099", 100)
+        Insertar("AJUSTEDETALLERANGOS", 2, 1, "2000", "2099", 100)
+
+        Dim rango = ajustes.CargarRangosGenerados(1).Rows.Cast(Of DataRow)().Single()
+
+        Assert.Equal("0001", rango("NUMAJUSTE"))
+        Assert.Equal("7790001", rango("CODIGOBARRA"))
+        Assert.Equal("1000", rango("RANGO1"))
+        Assert.Equal("1099", rango("RANGO2"))
+        Assert.Equal(100D, CDec(rango("CANTIDAD")))
+    End Sub
+
+    <Fact>
+    Sub CargarTarjetasValidadas_CountsOnlyFreeCardsOfTheProductAndBranchInTheRange()
+        ' CODTPY, NUMPTY, CODPRODUCTO, CODSUCURSAL, ESTADO: two count; one is used, one of another
+        ' product, one of another branch, one out of the range.
+        For Each tarjeta In {New Object() {1, "1001", 1, 1, 0}, New Object() {2, "1002", 1, 1, 0}, New Object() {3, "1003", 1, 1, 1},
+                                   New Object() {4, "1004", 2, 1, 0}, New Object() {5, "1005", 1, 2, 0}, New Object() {6, "1010", 1, 1, 0}}
+            Insertar("TPYSTOCK", tarjeta)
+        Next
+
+        Using cuenta = ajustes.CargarTarjetasValidadas(1, "1001", "1009", 1)
+            Assert.True(cuenta.Read())
+            Assert.Equal(2, CInt(cuenta("CANTIDAD")))
+        End Using
     End Sub
 End Class
