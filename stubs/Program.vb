@@ -134,25 +134,12 @@ Partial Class Session
                 If n = 0 Then Return DBNull.Value
                 Dim d = Join(m.Skip(p - n + 1).Take(n - 1).ToArray(), New Byte(11) {})
                 Return New Decimal(BitConverter.ToInt32(d, 0), BitConverter.ToInt32(d, 4), BitConverter.ToInt32(d, 8), m(p - n) = 0, escala)
-            Case &HE7 ' NVARCHAR; past 4000 characters nvarchar(max), sent in chunks
-                Dim largo = BitConverter.ToUInt16(m, p + 1)
-                p += 8
-                If largo <> &HFFFF Then
-                    n = BitConverter.ToUInt16(m, p)
-                    p += 2
-                    If n = &HFFFF Then Return DBNull.Value
-                    p += n
-                    Return Encoding.Unicode.GetString(m, p - n, n)
-                End If
-                p += 8
-                If BitConverter.ToInt64(m, p - 8) = -1 Then Return DBNull.Value
-                Dim texto As New MemoryStream
-                Do
-                    n = BitConverter.ToInt32(m, p)
-                    texto.Write(m, p + 4, n)
-                    p += 4 + n
-                Loop Until n = 0
-                Return Encoding.Unicode.GetString(texto.ToArray())
+            Case &HE7, &H63 ' NVARCHAR, and NTEXT, SqlClient's form past 4000 characters
+                Dim corto = tipo = &HE7
+                n = If(corto, BitConverter.ToInt16(m, p + 8), BitConverter.ToInt32(m, p + 10))
+                p += If(corto, 10, 14) + Math.Max(n, 0)
+                If n < 0 Then Return DBNull.Value
+                Return Encoding.Unicode.GetString(m, p - n, n)
         End Select
         Throw New NotSupportedException("Parameter type " & tipo)
     End Function
