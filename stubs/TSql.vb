@@ -178,9 +178,15 @@ Partial Class Session
         Return c
     End Function
 
-    Function Consulta(partes As List(Of String)) As List(Of Object())
+    ''' <summary>
+    ''' The rows of a query; columnas, when given, gets the name and type of each column.
+    ''' </summary>
+    Function Consulta(partes As List(Of String), Optional columnas As List(Of (Nombre As String, Codigo As TypeCode)) = Nothing) As List(Of Object())
         Dim filas As New List(Of Object())
         Using r = Comando(partes).ExecuteReader()
+            For k = 0 To r.FieldCount - 1
+                columnas?.Add((r.GetName(k).ToUpper(), Type.GetTypeCode(r.GetFieldType(k))))
+            Next
             Do While r.Read()
                 Dim fila(r.FieldCount - 1) As Object
                 r.GetValues(fila)
@@ -195,26 +201,15 @@ Partial Class Session
     ''' text as nvarchar, timestamp as datetime.
     ''' </summary>
     Sub Resultado(partes As List(Of String))
-        Dim nombres As New List(Of String), codigos As New List(Of TypeCode)
-        Dim filas As New List(Of Object())
-        Using r = Comando(partes).ExecuteReader()
-            For k = 0 To r.FieldCount - 1
-                nombres.Add(r.GetName(k).ToUpper())
-                codigos.Add(Type.GetTypeCode(r.GetFieldType(k)))
-            Next
-            Do While r.Read()
-                Dim fila(r.FieldCount - 1) As Object
-                r.GetValues(fila)
-                filas.Add(fila)
-            Loop
-        End Using
-        Dim escalas(nombres.Count - 1) As Byte
+        Dim columnas As New List(Of (Nombre As String, Codigo As TypeCode))
+        Dim filas = Consulta(partes, columnas)
+        Dim escalas(columnas.Count - 1) As Byte
         w.Write(CByte(&H81))
-        w.Write(CUShort(nombres.Count))
-        For k = 0 To nombres.Count - 1
+        w.Write(CUShort(columnas.Count))
+        For k = 0 To columnas.Count - 1
             w.Write(0)
             w.Write(CUShort(1))
-            Select Case codigos(k)
+            Select Case columnas(k).Codigo
                 Case TypeCode.Int16 : w.Write(New Byte() {&H26, 2})
                 Case TypeCode.Int32 : w.Write(New Byte() {&H26, 4})
                 Case TypeCode.Int64 : w.Write(New Byte() {&H26, 8})
@@ -229,17 +224,17 @@ Partial Class Session
                     w.Write(CUShort(8000))
                     w.Write(Collation)
             End Select
-            w.Write(Bv(nombres(k)))
+            w.Write(Bv(columnas(k).Nombre))
         Next
         For Each f In filas
             w.Write(CByte(&HD1))
             For k = 0 To f.Length - 1
                 Dim v = f(k)
                 If IsDBNull(v) Then
-                    If codigos(k) = TypeCode.String Then w.Write(CUShort(&HFFFF)) Else w.Write(CByte(0))
+                    If columnas(k).Codigo = TypeCode.String Then w.Write(CUShort(&HFFFF)) Else w.Write(CByte(0))
                     Continue For
                 End If
-                Select Case codigos(k)
+                Select Case columnas(k).Codigo
                     Case TypeCode.Int16, TypeCode.Int32, TypeCode.Int64
                         Dim b As Byte() = BitConverter.GetBytes(v)
                         w.Write(CByte(b.Length))

@@ -188,52 +188,37 @@ Public Class AjustesTests
         End Using
     End Sub
 
-    ''' <summary>Items 1 and 2 recorded against adjustment 1, item 3 against adjustment 2.</summary>
-    Shared Sub InsertarSubdetalle()
+    ''' <summary>
+    ''' Items 1 and 2 recorded against adjustment 1, item 3 against adjustment 2: the job gives 1
+    ''' and 2 with CANTIDAD 1.
+    ''' </summary>
+    Shared Sub ComprobarItems(stock As String, prefijo As String, cargar As Func(Of Long, DataTable), nombre As String)
         Insertar("AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO)", 1, 1)
         Insertar("AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO)", 2, 1)
         For Each item In {1, 2, 3}
             Insertar("AJUSTESUBDETALLE", If(item = 3, 2, 1), 1, item, item, item)
+            Insertar(stock, item, prefijo & item)
         Next
+
+        Dim items = cargar(1)
+
+        Assert.Equal({prefijo & 1, prefijo & 2}, Columna(items, nombre))
+        Assert.Equal({"1", "1"}, Columna(items, "CANTIDAD"))
     End Sub
 
     <Fact>
     Sub CargarDsn_GivesTheSerialUnitsOfTheAdjustment()
-        InsertarSubdetalle()
-        For Each item In {1, 2, 3}
-            Insertar("EQUIPOSSTOCK", item, "ESN" & item)
-        Next
-
-        Dim equipos = ajustes.CargarDsn(1)
-
-        Assert.Equal({"ESN1", "ESN2"}, Columna(equipos, "ESN"))
-        Assert.Equal({"1", "1"}, Columna(equipos, "CANTIDAD"))
+        ComprobarItems("EQUIPOSSTOCK", "ESN", AddressOf ajustes.CargarDsn, "ESN")
     End Sub
 
     <Fact>
     Sub CargarSimCard_GivesTheSimCardsOfTheAdjustment()
-        InsertarSubdetalle()
-        For Each item In {1, 2, 3}
-            Insertar("SIMCCARDSTOCK", item, "SIM" & item)
-        Next
-
-        Dim tarjetas = ajustes.CargarSimCard(1)
-
-        Assert.Equal({"SIM1", "SIM2"}, Columna(tarjetas, "NUMSIMCARD"))
-        Assert.Equal({"1", "1"}, Columna(tarjetas, "CANTIDAD"))
+        ComprobarItems("SIMCCARDSTOCK", "SIM", AddressOf ajustes.CargarSimCard, "NUMSIMCARD")
     End Sub
 
     <Fact>
     Sub CargarTpy_GivesTheCardsOfTheAdjustment()
-        InsertarSubdetalle()
-        For Each item In {1, 2, 3}
-            Insertar("TPYSTOCK (CODTPY, NUMPTY)", item, "TPY" & item)
-        Next
-
-        Dim tarjetas = ajustes.CargarTpy(1)
-
-        Assert.Equal({"TPY1", "TPY2"}, Columna(tarjetas, "NUMTPY"))
-        Assert.Equal({"1", "1"}, Columna(tarjetas, "CANTIDAD"))
+        ComprobarItems("TPYSTOCK (CODTPY, NUMPTY)", "TPY", AddressOf ajustes.CargarTpy, "NUMTPY")
     End Sub
 
     <Fact>
