@@ -219,7 +219,8 @@ Partial Class Session
                     Next
                     w.Write(New Byte() {&H6C, 17, 38, escalas(k)})
                 Case TypeCode.DateTime : w.Write(New Byte() {&H6F, 8})
-                Case Else
+                Case Else ' as nvarchar, with the NULL of nvarchar
+                    columnas(k) = (columnas(k).Nombre, TypeCode.String)
                     w.Write(CByte(&HE7))
                     w.Write(CUShort(8000))
                     w.Write(Collation)
