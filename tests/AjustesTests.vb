@@ -5,14 +5,15 @@
 ''' test starts with empty tables and writes its own rows.
 ''' </summary>
 Public Class AjustesTests
-    Shared esquemaCargado As Boolean
+    Shared ReadOnly Esquema As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db", "schema.sql"))
     ReadOnly ajustes As New Ajustes
 
+    Shared Sub New()
+        Sql(Esquema)
+    End Sub
+
     Sub New()
-        Dim esquema = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db", "schema.sql"))
-        If Not esquemaCargado Then Sql(esquema)
-        esquemaCargado = True
-        For Each tabla As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(esquema, "CREATE TABLE (\w+)")
+        For Each tabla As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(Esquema, "CREATE TABLE (\w+)")
             Sql("DELETE FROM " & tabla.Groups(1).Value)
         Next
     End Sub
