@@ -66,16 +66,16 @@ Public Class Ajustes
             ' Reverses the stock effect of the detail lines still stored, before they are deleted.
             ' Type 1 is subtracted here because the apply loop below adds type 1, so the old
             ' effect cancels. The cursor reads TIPOAJUSTE from the header before the UPDATE below
-            ' changes it, so this step must stay first. The reversal uses the branch passed in,
-            ' not the one stored on the header.
+            ' changes it, so this step must stay first. The cursor also reads the branch stored on
+            ' the header, so an edit that moves the adjustment reverses it where it was applied.
             sql = "DECLARE @CODAJUSTE NUMERIC(18) DECLARE @CODPRODUCTO NUMERIC(18) DECLARE @CODSUCURSAL NUMERIC(18) DECLARE @CANTIDAD NUMERIC(18,5) DECLARE @TIPOAJUSTE INTEGER " & _
-                    "SET @CODSUCURSAL = " & codigo_sucursal & " SET @CODAJUSTE = " & cod_Ajuste & " " & _
-                    "DECLARE CURSOR_DETALLE CURSOR FOR SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE FROM AJUSTEDETALLE AD, AJUSTE A WHERE AD.CODAJUSTE = @CODAJUSTE AND AD.CODAJUSTE = A.CODAJUSTE " & _
-                    "OPEN CURSOR_DETALLE FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE " & _
+                    "SET @CODAJUSTE = " & cod_Ajuste & " " & _
+                    "DECLARE CURSOR_DETALLE CURSOR FOR SELECT AD.CODPRODUCTO,AD.CANTIDADAJUSTE,A.TIPOAJUSTE,A.CODSUCURSAL FROM AJUSTEDETALLE AD, AJUSTE A WHERE AD.CODAJUSTE = @CODAJUSTE AND AD.CODAJUSTE = A.CODAJUSTE " & _
+                    "OPEN CURSOR_DETALLE FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@CODSUCURSAL " & _
                     "WHILE @@FETCH_STATUS = 0 BEGIN " & _
                     "        IF @TIPOAJUSTE = 1 " & vbTab & vbTab & "BEGIN " & vbTab & vbTab & vbTab & "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - @CANTIDAD " & vbTab & vbTab & vbTab & "WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = @CODSUCURSAL        END " & vbTab & "ELSE " & _
                     vbTab & vbTab & "BEGIN " & vbTab & vbTab & vbTab & "UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @CANTIDAD " & vbTab & vbTab & vbTab & "WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = @CODSUCURSAL" & vbTab & vbTab & _
-                    "        END " & vbTab & "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE " & _
+                    "        END " & vbTab & "FETCH NEXT FROM CURSOR_DETALLE INTO @CODPRODUCTO,@CANTIDAD,@TIPOAJUSTE,@CODSUCURSAL " & _
                     "END " & _
                     "DEALLOCATE CURSOR_DETALLE "
 
@@ -213,7 +213,7 @@ Public Class Ajustes
             ' second error is only shown, and the method still returns False.
             Try
                 myTrans.Rollback("ModificarAjuste")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 MsgBox(ex2.ToString)
                 If Not myTrans.Connection Is Nothing Then
                     Return False
@@ -234,13 +234,14 @@ Public Class Ajustes
 
         sql = ""
         sql = "SELECT CODAJUSTE FROM AJUSTE WHERE CODEMPRESA = " & codigo_empresa & ""
-        ' Errors are swallowed, so a failed query returns an empty table instead of throwing.
+        ' On failure the error is shown and an empty table is returned.
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             sql.Clone()
             ser.Cerrar(sqlc)
@@ -267,6 +268,7 @@ Public Class Ajustes
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             sqlc.Close()
             ser.Cerrar(sqlc)
@@ -356,7 +358,8 @@ Public Class Ajustes
     End Function
     ''' <summary>
     ''' Returns an open reader over the branch stock row. No row means the product has no stock
-    ''' record in that branch yet. The caller closes the reader and connection.
+    ''' record in that branch yet. The caller closes the reader and connection. On an error it is
+    ''' shown and Nothing is returned.
     ''' </summary>
     Public Function Producto_Sucursal(ByVal codigo_de_producto As Int64, ByVal codigo_sucursal As Int64) As SqlClient.SqlDataReader
         ser.Abrir(sqlc)
@@ -369,6 +372,7 @@ Public Class Ajustes
             dr = cmd.ExecuteReader
             Return dr
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
         End Try
     End Function
@@ -484,7 +488,8 @@ Public Class Ajustes
 
     Public Function CargarTarjetasValidadas(ByVal codproducto As Int64, ByVal NumTpyDesde As String, ByVal NumTpyHasta As String, ByVal sucursal As Int64) As SqlClient.SqlDataReader
         ' Uses its own connection and command, so the shared fields stay free while this reader is
-        ' open. The connection is left open for the caller to close with the reader.
+        ' open. The connection is left open for the caller to close with the reader; on an error it
+        ' is closed and Nothing is returned.
         Dim cone As New SqlClient.SqlConnection
         ser.Abrir(cone)
         Dim com As New SqlClient.SqlCommand
@@ -504,6 +509,8 @@ Public Class Ajustes
             dr = com.ExecuteReader
         Catch ex As Exception
             MsgBox(ex.ToString)
+            cone.Close()
+            Return Nothing
         Finally
         End Try
         Return dr

@@ -74,15 +74,15 @@ Public Class AjustesTests
     End Sub
 
     <Fact>
-    Sub Modificar_ReversesInTheBranchPassedAndOtherTypesSubtract()
+    Sub Modificar_ReversesInTheStoredBranchAndOtherTypesSubtract()
         InsertarAjuste(2)
         Insertar("PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD)", 1, 1, 10)
         Insertar("PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD)", 1, 2, 10)
 
         Assert.True(ajustes.Modificar(1, 1, 7, 1, 2, 1, "0001", "15/12/2026", "1", "1", 1, 2, "10", Lineas({1, "5", "1", "1"}, {2, "1", "1", "1"}), "15/12/2027"))
 
-        Assert.Equal(10D, Stock(1, 1))
-        Assert.Equal(9D, Stock(1, 2))
+        Assert.Equal(14D, Stock(1, 1))
+        Assert.Equal(5D, Stock(1, 2))
         Assert.Equal(-1D, Stock(2, 2))
         Assert.Equal(2, CInt(Sql("SELECT TIPOAJUSTE FROM AJUSTE WHERE CODAJUSTE = 1")))
     End Sub
