@@ -120,7 +120,6 @@ Public Class Ajustes
             cmd.Parameters.Clear()
 
             sql = ""
-            cmd.Parameters.Clear()
             ' Builds all inserts as one batch. Parameter names carry the row index, e.g.
             ' @CANTIDADAJUSTE0 and @CANTIDADAJUSTE1, so rows don't clash within one command. With
             ' an empty table the text stays empty, ExecuteNonQuery throws, and the whole edit
@@ -215,9 +214,6 @@ Public Class Ajustes
                 myTrans.Rollback("ModificarAjuste")
             Catch ex2 As Exception
                 MsgBox(ex2.ToString)
-                If Not myTrans.Connection Is Nothing Then
-                    Return False
-                End If
             End Try
             Return False
         Finally
@@ -243,7 +239,6 @@ Public Class Ajustes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            sql.Clone()
             ser.Cerrar(sqlc)
         End Try
         Return dtCodigo
