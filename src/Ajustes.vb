@@ -283,13 +283,10 @@ Public Class Ajustes
         sql = "SELECT V.CODAJUSTE, V.CODPRODUCTO, V.CANTIDADAJUSTE, ISNULL(V.COSTOPROMEDIO,0) AS COSTOPROMEDIO, V.COSTOULTIMO, RTRIM(P.CODIGOBARRA) AS CODIGOBARRA, " & _
               "ISNULL(RTRIM(P.DESPRODUCTO),'') AS DESPRODUCTO, P.CODMONEDA, P.CODIVA,P.CODLINEA AS CODLINEA, ISNULL(CONVERT(VARCHAR(10),V.FECHAVCTO,103),'') AS FECHAVCTO, ISNULL(V.LOTE,'') AS LOTE " & _
               "FROM AJUSTEDETALLE V, PRODUCTOS P WHERE V.CODAJUSTE = " & codigo_AJUSTE & " AND V.CODPRODUCTO = P.CODPRODUCTO"
-        Try
-            cmd.Connection = sqlc
-            cmd.CommandText = sql
-            dr = cmd.ExecuteReader
-            Return dr
-        Finally
-        End Try
+        cmd.Connection = sqlc
+        cmd.CommandText = sql
+        dr = cmd.ExecuteReader
+        Return dr
     End Function
     Public Function Productos_Datos(ByVal codigo_de_producto As Int64, ByVal codigo_empresa As Int64, ByVal codigo_sucursal As Int64, ByVal codigo_tipocli As Int64, ByVal codigo_moneda As Int64) As DataTable
         ser.Abrir(sqlc)
@@ -368,7 +365,6 @@ Public Class Ajustes
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
-        Finally
         End Try
     End Function
     Public Function CargarDsn(ByVal codajuste As Int64) As DataTable
@@ -506,7 +502,6 @@ Public Class Ajustes
             MsgBox(ex.ToString)
             cone.Close()
             Return Nothing
-        Finally
         End Try
         Return dr
     End Function
