@@ -1,8 +1,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The jobs of Ajustes, called as its callers call them, through the SQL Server stand-in. Each
-''' test starts with empty tables and writes its own rows.
+''' The public calls of Ajustes, made as its callers make them, through the SQL Server stand-in.
+''' Each test starts with empty tables and writes its own rows.
 ''' </summary>
 Public Class AjustesTests
     Shared ReadOnly Esquema As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db", "schema.sql"))
@@ -190,7 +190,7 @@ Public Class AjustesTests
     End Sub
 
     ''' <summary>
-    ''' Items 1 and 2 recorded against adjustment 1, item 3 against adjustment 2: the job gives 1
+    ''' Items 1 and 2 recorded against adjustment 1, item 3 against adjustment 2: the call gives 1
     ''' and 2 with CANTIDAD 1.
     ''' </summary>
     Shared Sub ComprobarItems(stock As String, prefijo As String, cargar As Func(Of Long, DataTable), nombre As String)
